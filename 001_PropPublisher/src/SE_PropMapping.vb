@@ -720,8 +720,8 @@ ByRef IsChanged As Boolean, ByRef IsMapTarget As Boolean) As String
             ElseIf oDoc.Type = SolidEdgeFramework_VALRETIA.DocumentTypeConstants.igSheetMetalDocument Or _
                  oDoc.Type = SolidEdgeFramework_VALRETIA.DocumentTypeConstants.igSyncSheetMetalDocument Then
                 Try
-                    CType(oDoc, SolidEdgePart_VALRETIA.SheetMetalDocument).GetGlobalParameter( _
-                        SolidEdgePart_VALRETIA.SheetMetalGlobalConstants.igSheetMetalMaterialName, sMaterial)
+                    CType(oDoc, SolidEdgePart_VALRETIA.SheetMetalDocument).SetGlobalParameter( _
+                        SolidEdgePart_VALRETIA.SheetMetalGlobalConstants.igSheetMetalMaterialName, MatName)
                 Catch ex As Exception
 
                 End Try
