@@ -33,7 +33,7 @@ Friend Module SE_PropMapping
 
             Dim count As Integer
             count = .PropertyMappings.Count
-            If count > 0 Then ReDim aMappings(count - 1)
+            ReDim aMappings(count - 1)
             For i = 0 To count - 1
                 ok = True
                 aMappings(i) = New CMapping
@@ -109,6 +109,8 @@ Friend Module SE_PropMapping
                                     .DestColl = "Custom"
                                 Else
                                     ok = False
+                                    .DestProp = ""
+                                    .DestColl = ""
                                 End If
                             End If
 
@@ -132,6 +134,7 @@ Friend Module SE_PropMapping
                         End If
                     End With
                 End If
+                aMappings(i).IsValid = ok
             Next i
             If count > 0 Then
                 If count > i Then ReDim Preserve aMappings(i - 1)
@@ -210,7 +213,7 @@ Friend Module SE_PropMapping
             ' Only material mappings run here, but their conditions and templates may read any
             ' property.
             For i As Integer = 0 To aMappings.Length - 1
-                If aMappings(i).DestColl.ToUpper() = "MECHANICALMODELING" Then
+                If aMappings(i).IsValid AndAlso aMappings(i).DestColl.ToUpper() = "MECHANICALMODELING" Then
                     CalculateMapping(i, seDocument)
                 End If
             Next
@@ -281,7 +284,7 @@ Friend Module SE_PropMapping
         ' kept.
         For i = 0 To aMappings.Length - 1
             aMapKeyFound(i) = False
-            CalculateMapping(i, oDocument)
+            If aMappings(i).IsValid Then CalculateMapping(i, oDocument)
         Next
         g_Logging.UnindentLog()
     End Sub
@@ -383,7 +386,7 @@ ByRef hasCondition As Boolean, ByRef keyFound As Boolean) As Boolean
                 Else
                     doMapping = False
                     nt = IIf(mapping.NegateCondition, "(NOT) ", "").ToString
-                    LogMessage = String.Format("M#{0}: {1}Key property {3}({2}) not found", _
+                    LogMessage = String.Format("M#{0}: {1}Key property {4}({3}) not found", _
                         mapIndex, nt, IIf(doMapping, " == ", " != "), mapping.KeyColl, mapping.KeyProp)
                 End If
             ElseIf mapping.CompareMode = CMapping.ECompare.CompareOtherProperty Then
@@ -420,10 +423,9 @@ ByRef hasCondition As Boolean, ByRef keyFound As Boolean) As Boolean
     ''' <param name="oDocument">a document object from Solid Edge, can be nothing, if it not yet exists</param>
     Private Function GetMappedString(ByVal sMapping As String, ByVal oDocument As Object) As String
         Dim ret As String
-        ' Room for 11 placeholders, indices 0 to 10. A template with more would index past these
-        ' arrays.
-        Dim sMapNames(10), sMapColls(10), sMapProps(10) As String
-        Dim iDest(10) As Integer
+        ' A placeholder takes at least two characters, so the template's length bounds their count.
+        Dim sMapNames(Len(sMapping)), sMapColls(Len(sMapping)), sMapProps(Len(sMapping)) As String
+        Dim iDest(Len(sMapping)) As Integer
         If sMapping <> "" Then
             Dim n As Integer
             Dim sMappedValue As String
@@ -475,9 +477,10 @@ ByRef hasCondition As Boolean, ByRef keyFound As Boolean) As Boolean
                 End If
                 If sMappedValue IsNot Nothing Then
                     If iDest(n) = 1 Then
-                        sMappedValue = sMappedValue.Substring(0, sMappedValue.IndexOf("-"c)).Trim()
+                        sMappedValue = sMappedValue.Split("-"c)(0).Trim()
                     End If
-                    ' Without a "-", IndexOf returns -1, so (STDP2) keeps the whole trimmed value.
+                    ' Without a "-", (STDP1) keeps the whole trimmed value, and so does (STDP2), as
+                    ' IndexOf returns -1.
                     If iDest(n) = 2 Then
                         sMappedValue = sMappedValue.Substring(sMappedValue.IndexOf("-"c) + 1).Trim()
                     End If
@@ -715,6 +718,7 @@ ByRef IsChanged As Boolean, ByRef IsMapTarget As Boolean) As String
                     CType(oDoc, SolidEdgePart_VALRETIA.PartDocument).SetGlobalParameter( _
                         SolidEdgePart_VALRETIA.PartGlobalConstants.igPartMaterialName, MatName)
                 Catch ex As Exception
+                    Throw
 
                 End Try
             ElseIf oDoc.Type = SolidEdgeFramework_VALRETIA.DocumentTypeConstants.igSheetMetalDocument Or _
@@ -723,6 +727,7 @@ ByRef IsChanged As Boolean, ByRef IsMapTarget As Boolean) As String
                     CType(oDoc, SolidEdgePart_VALRETIA.SheetMetalDocument).SetGlobalParameter( _
                         SolidEdgePart_VALRETIA.SheetMetalGlobalConstants.igSheetMetalMaterialName, MatName)
                 Catch ex As Exception
+                    Throw
 
                 End Try
             End If
@@ -891,6 +896,10 @@ ByRef IsChanged As Boolean, ByRef IsMapTarget As Boolean) As String
         Public CompareMode As ECompare = ECompare.CompareExists
         Public NegateCondition As Boolean = False
         Public NoDialogWhenKeyFound As Boolean
+        ''' <summary>
+        ''' False when the key or the destination could not be parsed; such a mapping never runs.
+        ''' </summary>
+        Public IsValid As Boolean
 
         Public DestColl, DestProp As String
         Public PropFieldIndex As Integer

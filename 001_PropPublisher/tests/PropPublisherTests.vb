@@ -51,7 +51,8 @@ Public Class PropPublisherTests
                 Map("", "Keep:<Project> <Unknown>"),
                 Map("", "Norm:<(STDP1)Custom|Standard>"),
                 Map("", "Size:<(STDP2)Custom|Standard>"),
-                Map("", "Spaced:<Spaced>"))
+                Map("", "Spaced:<Spaced>"),
+                Map("", "Plain:<(STDP1)Custom|Project>"))
         Dim part As New PartDocument(App, "Templates.par")
         part.Properties.Item("ProjectInformation").Item("Document Number").Value = "4711"
 
@@ -61,6 +62,8 @@ Public Class PropPublisherTests
         Assert.Equal("old", Custom(part, "Keep"))
         Assert.Equal("DIN 912", Custom(part, "Norm"))
         Assert.Equal("M8x20", Custom(part, "Size"))
+        ' Without a "-", (STDP1) keeps the whole value.
+        Assert.Equal("P1", Custom(part, "Plain"))
         ' Written values are trimmed, so an untrimmed value shows that nothing was written.
         Assert.Equal(" v ", Custom(part, "Spaced"))
     End Sub
@@ -76,16 +79,25 @@ Public Class PropPublisherTests
                 Map("Custom|Status|Draft", "Draft:1"),
                 Map("!Custom|Status|Draft", "NotDraft:1"),
                 Map("Custom|A|{==}|B", "AisB:1"),
-                Map("Custom|A|{==}|Custom|C", "AisC:1"))
+                Map("Custom|A|{==}|Custom|C", "AisC:1"),
+                Map("!", "Bang:1"),
+                Map("", ":1"))
 
         Dim part As SolidEdgeDocument = OpenAndSave(New PartDocument(App, "Keys.par"), "Project", "P1", "Status", "Released", "A", "x", "B", "x", "C", "y")
 
         For Each name As String In {"Always", "HasProject", "NoMissing", "HasRevision", "Released", "NotDraft", "AisB"}
             Assert.Equal("1", Custom(part, name))
         Next
-        For Each name As String In {"NotProject", "Draft", "AisC"}
+        For Each name As String In {"NotProject", "Draft", "AisC", "Bang"}
             Assert.Null(Custom(part, name))
         Next
+    End Sub
+
+    <Fact>
+    Public Sub ReconnectingWithoutMappingsMapsNothing()
+        Connect(Map("", "Always:1"))
+        Connect()
+        Assert.Null(Custom(OpenAndSave(New PartDocument(App, "NoMappings.par")), "Always"))
     End Sub
 
     <Fact>

@@ -481,6 +481,7 @@ namespace VALRETIA.SETool.ToleranceTable
 						ToolBase.ReleaseCOM(textBoxes);
 						ToolBase.ReleaseCOM(lines);
 						ToolBase.ReleaseCOM(BOccs);
+						ToolBase.ReleaseCOM(balloons);
 				}
 
 
