@@ -710,7 +710,6 @@ ByRef IsChanged As Boolean, ByRef IsMapTarget As Boolean) As String
         ''' Set material by directly changing the global parameter. Needed, if no material table and no standard is set in the template.
         ''' </summary>
         Private Sub SetMaterialGlobalParam(ByVal oDoc As SolidEdgeFramework_VALRETIA.SolidEdgeDocument, ByVal MatName As String)
-            Dim sMaterial As Object = Nothing
             If oDoc Is Nothing Then Exit Sub
             If oDoc.Type = SolidEdgeFramework_VALRETIA.DocumentTypeConstants.igPartDocument Or _
                  oDoc.Type = SolidEdgeFramework_VALRETIA.DocumentTypeConstants.igSyncPartDocument Then
