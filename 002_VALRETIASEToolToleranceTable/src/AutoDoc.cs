@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using Microsoft.VisualBasic;
 using SolidEdgeDraft_VALRETIA;
 using SolidEdgeFramework_VALRETIA;
 using SolidEdgeFrameworkSupport_VALRETIA;
@@ -30,7 +29,6 @@ namespace VALRETIA.SETool.ToleranceTable
 
 
 				public MyRectangle(BlockOccurrence BOcc)
-						: base()
 				{
 						if (BOcc != null)
 						{
@@ -58,7 +56,7 @@ namespace VALRETIA.SETool.ToleranceTable
 
 				public MyRectangle(SolidEdgeFrameworkSupport_VALRETIA.TextBox TBox)
 				{
-						if ((TBox != null))
+						if (TBox != null)
 						{
 								try
 								{
@@ -87,7 +85,7 @@ namespace VALRETIA.SETool.ToleranceTable
 
 				public MyRectangle(SolidEdgeFrameworkSupport_VALRETIA.Balloon Balln)
 				{
-						if ((Balln != null))
+						if (Balln != null)
 						{
 								try
 								{
@@ -111,7 +109,7 @@ namespace VALRETIA.SETool.ToleranceTable
 
 				public MyRectangle(SolidEdgeFrameworkSupport_VALRETIA.Line2d Line)
 				{
-						if ((Line != null))
+						if (Line != null)
 						{
 								try
 								{
@@ -140,7 +138,7 @@ namespace VALRETIA.SETool.ToleranceTable
 						double x2 = 0.0;
 						double y2 = 0.0;
 
-						if ((Line != null))
+						if (Line != null)
 						{
 								try
 								{
@@ -196,18 +194,18 @@ namespace VALRETIA.SETool.ToleranceTable
 						Balloons balloons = null;
 
 						TolTablePreferences.TablePosition positions = properties.SelectPosWPF;
-						bool blnBG = false;
+						bool frameFound = false;
 						int exclBlk = 0;
 
 						List<MyRectangle> reservedRects = new List<MyRectangle>();
 
 						MyRectangle drawingArea = null;
-						MyRectangle wishedArea = default(MyRectangle);
-						MyRectangle setStartPos = default(MyRectangle);
+						MyRectangle wishedArea;
+						MyRectangle setStartPos;
 
 						// We search the drawing area
 
-						if ((workSheet.BackgroundVisible))
+						if (workSheet.BackgroundVisible)
 						{
 								workingSheet = workSheet.Background;
 
@@ -230,10 +228,8 @@ namespace VALRETIA.SETool.ToleranceTable
 										lines = null;
 										Groups groups = (Groups)workingSheet.Groups;
 										Group thegroup = null;
-										int i = 0;
-										int loopTo = groups.Count;
 										// COM collections here are indexed from 1.
-										for (i = 1; i <= loopTo; i++)
+										for (int i = 1; i <= groups.Count; i++)
 										{
 												thegroup = groups.Item(i);
 
@@ -242,11 +238,10 @@ namespace VALRETIA.SETool.ToleranceTable
 												if (lines.Count > 0)
 												{
 														drawingArea = GetDrawingRect(lines, setup.SheetWidth, setup.SheetHeight, BorderLineLengthThreshold);
-														// blnBG records whether a frame was found; the
-														// reserved-area collection below runs only when it
-														// is true.
-														blnBG = drawingArea != null;
-														if (blnBG)
+														// The reserved-area collection below runs only
+														// when a frame was found.
+														frameFound = drawingArea != null;
+														if (frameFound)
 														{
 																break;
 														}
@@ -261,15 +256,13 @@ namespace VALRETIA.SETool.ToleranceTable
 
 										ToolBase.ReleaseCOM(groups);
 
-										// Check views for Dendogram drawings with big views
+										// Check blocks as big as the sheet for a frame
 
-										if (!blnBG)
+										if (!frameFound)
 										{
 												BOccs = workingSheet.BlockOccurrences;
 												BlockOccurrence BOcc = null;
-												int j = 0;
-												int loopTo1 = BOccs.Count;
-												for (j = 1; j <= loopTo1; j++)
+												for (int j = 1; j <= BOccs.Count; j++)
 												{
 														BOcc = BOccs.Item(j);
 														var ViewSize = new MyRectangle(BOcc);
@@ -286,8 +279,8 @@ namespace VALRETIA.SETool.ToleranceTable
 
 																lines = BOcc.BlockView.Lines2d;
 																drawingArea = GetDrawingRect(lines, setup.SheetWidth, setup.SheetHeight, BorderLineLengthThreshold);
-																blnBG = drawingArea != null;
-																if (blnBG)
+																frameFound = drawingArea != null;
+																if (frameFound)
 																{
 																		// This remembers the block that holds the frame, so
 																		// it is not later reserved as an occupied view.
@@ -314,7 +307,7 @@ namespace VALRETIA.SETool.ToleranceTable
 								else
 								{
 										// The frame was found directly in the background lines.
-										blnBG = true;
+										frameFound = true;
 								}
 						}
 
@@ -323,7 +316,7 @@ namespace VALRETIA.SETool.ToleranceTable
 
 						TestLineHelper.EnableTestLines = false;
 
-						if (blnBG)
+						if (frameFound)
 						{
 
 								TestLineHelper.ShowBox(DraftDoc, drawingArea);
@@ -331,9 +324,7 @@ namespace VALRETIA.SETool.ToleranceTable
 
 								BOccs = workingSheet.BlockOccurrences;
 
-								int i;
-								int loopTo2 = BOccs.Count;
-								for (i = 1; i <= loopTo2; i++)
+								for (int i = 1; i <= BOccs.Count; i++)
 								{
 										if (i != exclBlk)
 										{
@@ -353,10 +344,10 @@ namespace VALRETIA.SETool.ToleranceTable
 								textBoxes = (TextBoxes)workingSheet.TextBoxes;
 								foreach (SolidEdgeFrameworkSupport_VALRETIA.TextBox textBox in textBoxes)
 								{
-										var BlockSize = new MyRectangle(textBox);
-										if (drawingArea.IsAreaInside(BlockSize))
+										var textBoxRect = new MyRectangle(textBox);
+										if (drawingArea.IsAreaInside(textBoxRect))
 										{
-												reservedRects.Add(BlockSize);
+												reservedRects.Add(textBoxRect);
 										}
 										ToolBase.ReleaseCOM(textBox);
 								}
@@ -383,12 +374,12 @@ namespace VALRETIA.SETool.ToleranceTable
 										{
 												// Only balloons with callout type 1 and no leader
 												// are treated as occupied areas.
-												if (balloon.Callout == 1 & !balloon.Leader)
+												if (balloon.Callout == 1 && !balloon.Leader)
 												{
-														var BlockSize = new MyRectangle(balloon);
-														if (!drawingArea.IsAreaOutside(BlockSize))
+														var balloonRect = new MyRectangle(balloon);
+														if (!drawingArea.IsAreaOutside(balloonRect))
 														{
-																reservedRects.Add(BlockSize);
+																reservedRects.Add(balloonRect);
 														}
 												}
 												ToolBase.ReleaseCOM(balloon);
@@ -406,8 +397,6 @@ namespace VALRETIA.SETool.ToleranceTable
 						}
 
 						// calculate wished area and get startPosition
-						wishedArea = new MyRectangle();
-						setStartPos = new MyRectangle();
 
 						switch (positions)
 						{
@@ -491,8 +480,6 @@ namespace VALRETIA.SETool.ToleranceTable
 				/// </summary>
 				private static MyRectangle GetStartPosition(bool MoveRight, bool MoveUp, MyRectangle DrawingArea, MyRectangle WishedArea, List<MyRectangle> ReservedAreaList, double lineWidth)
 				{
-						MyRectangle returnRect;
-
 						bool blnAreaInList = false;
 						bool blnEndOfProc = false;
 						bool loopSearch = true;
@@ -582,7 +569,7 @@ namespace VALRETIA.SETool.ToleranceTable
 										}
 								}
 
-								if ((blnEndOfProc) | (!blnAreaInList))
+								if (blnEndOfProc || !blnAreaInList)
 								{
 										break;
 								}
@@ -615,11 +602,7 @@ namespace VALRETIA.SETool.ToleranceTable
 								}
 						}
 
-						returnRect = wishedRect;
-
-						return returnRect;
-
-
+						return wishedRect;
 				}
 
 				/// <summary>
@@ -628,16 +611,12 @@ namespace VALRETIA.SETool.ToleranceTable
 				/// </summary>
 				public static MyRectangle GetDrawingRect(SolidEdgeFrameworkSupport_VALRETIA.Lines2d lines, double pageWidth, double pageHeight, double borderLineLengthThreshold)
 				{
-						MyRectangle returnRect;
+						List<Line2d> LinesBottom = new List<Line2d>();
+						List<Line2d> LinesLeft = new List<Line2d>();
+						List<Line2d> LinesTop = new List<Line2d>();
+						List<Line2d> LinesRight = new List<Line2d>();
 
-						List<Line2d> LinesHorz = new List<Line2d>();
-						List<Line2d> LinesVert1 = new List<Line2d>();
-						List<Line2d> LinesHorz2 = new List<Line2d>();
-						List<Line2d> LinesVert2 = new List<Line2d>();
-
-						int i;
-						int loopTo = lines.Count;
-						for (i = 1; i <= loopTo; i++)
+						for (int i = 1; i <= lines.Count; i++)
 						{
 								Line2d line = lines.Item(i);
 								// The angle is reduced to whole degrees of its absolute value, so
@@ -662,11 +641,11 @@ namespace VALRETIA.SETool.ToleranceTable
 																// right list.
 																if (sx < pageWidth / 2.0d)
 																{
-																		LinesVert1.Add(line);
+																		LinesLeft.Add(line);
 																}
 																else
 																{
-																		LinesVert2.Add(line);
+																		LinesRight.Add(line);
 																}
 														}
 														else
@@ -684,11 +663,11 @@ namespace VALRETIA.SETool.ToleranceTable
 														{
 																if (sy < pageHeight / 2.0d)
 																{
-																		LinesHorz.Add(line);
+																		LinesBottom.Add(line);
 																}
 																else
 																{
-																		LinesHorz2.Add(line);
+																		LinesTop.Add(line);
 																}
 														}
 														else
@@ -710,10 +689,10 @@ namespace VALRETIA.SETool.ToleranceTable
 								}
 						}
 
-						LinesHorz.Sort(new Comparison<Line2d>(CompareHorizontalList));
-						LinesHorz2.Sort(new Comparison<Line2d>(CompareHorizontalList));
-						LinesVert1.Sort(new Comparison<Line2d>(CompareVerticalList));
-						LinesVert2.Sort(new Comparison<Line2d>(CompareVerticalList));
+						LinesBottom.Sort(CompareHorizontalList);
+						LinesTop.Sort(CompareHorizontalList);
+						LinesLeft.Sort(CompareVerticalList);
+						LinesRight.Sort(CompareVerticalList);
 
 						MyRectangle newrect = new MyRectangle();
 						// The rectangle starts as a single point at the page centre. Each AddLine
@@ -721,46 +700,46 @@ namespace VALRETIA.SETool.ToleranceTable
 						// edge nearest the centre on each side.
 						newrect.AddPoint(pageWidth / 2.0d, pageHeight / 2.0d);
 
-						if (LinesHorz.Count > 0)
+						if (LinesBottom.Count > 0)
 						{
 								// The lower lines are sorted by start Y in ascending order, so
 								// Last() is the lower line closest to the centre. That is the
 								// inner edge of a double frame.
-								newrect.AddLine(LinesHorz.Last(), true);
-								foreach (Line2d line in LinesHorz)
+								newrect.AddLine(LinesBottom.Last(), true);
+								foreach (Line2d line in LinesBottom)
 								{
 										ToolBase.ReleaseCOM(line);
 								}
 						}
 
-						if (LinesHorz2.Count > 0)
+						if (LinesTop.Count > 0)
 						{
 								// The upper lines are sorted ascending, so First() is the upper
 								// line closest to the centre.
-								newrect.AddLine(LinesHorz2.First(), true);
-								foreach (Line2d line in LinesHorz2)
+								newrect.AddLine(LinesTop.First(), true);
+								foreach (Line2d line in LinesTop)
 								{
 										ToolBase.ReleaseCOM(line);
 								}
 						}
 
-						if (LinesVert1.Count > 0)
+						if (LinesLeft.Count > 0)
 						{
 								// The left lines are sorted by start X, so Last() is the left line
 								// closest to the centre.
-								newrect.AddLine(LinesVert1.Last(), false);
-								foreach (Line2d line in LinesVert1)
+								newrect.AddLine(LinesLeft.Last(), false);
+								foreach (Line2d line in LinesLeft)
 								{
 										ToolBase.ReleaseCOM(line);
 								}
 						}
 
-						if (LinesVert2.Count > 0)
+						if (LinesRight.Count > 0)
 						{
 								// The right lines are sorted ascending, so First() is the right
 								// line closest to the centre.
-								newrect.AddLine(LinesVert2.First(), false);
-								foreach (Line2d line in LinesVert2)
+								newrect.AddLine(LinesRight.First(), false);
+								foreach (Line2d line in LinesRight)
 								{
 										ToolBase.ReleaseCOM(line);
 								}
@@ -768,57 +747,43 @@ namespace VALRETIA.SETool.ToleranceTable
 
 						// A frame is only accepted when all four sides were found. Otherwise the
 						// caller falls back to the next search source.
-						if (LinesHorz.Count == 0 | LinesHorz2.Count == 0 | LinesVert1.Count == 0 | LinesVert2.Count == 0)
+						if (LinesBottom.Count == 0 || LinesTop.Count == 0 || LinesLeft.Count == 0 || LinesRight.Count == 0)
 						{
-								returnRect = null;
+								return null;
 						}
-						else
-						{
-								returnRect = newrect;
-						}
-						return returnRect;
+						return newrect;
 				}
 
 				private static int CompareHorizontalList(Line2d lineA, Line2d lineB)
 				{
-						int compareOutput = 0;
+						double xA = 0;
+						double yA = 0;
 
-						double x = 0;
-						double xcompare = 0;
+						lineA.GetStartPoint(ref xA, ref yA);
 
-						lineA.GetStartPoint(ref x, ref xcompare);
+						double xB = 0;
+						double yB = 0;
 
-						double y = 0;
-						double ycompare = 0;
+						lineB.GetStartPoint(ref xB, ref yB);
 
-						lineB.GetStartPoint(ref y, ref ycompare);
-
-						// The second out value of GetStartPoint is Y, so horizontal lines are
-						// ordered by their start Y.
-						compareOutput = xcompare.CompareTo(ycompare);
-
-						return compareOutput;
-
+						// Horizontal lines are ordered by their start Y.
+						return yA.CompareTo(yB);
 				}
 
 				private static int CompareVerticalList(Line2d lineA, Line2d lineB)
 				{
-						int compareOutput = 0;
+						double xA = 0;
+						double yA = 0;
 
-						double x = 0;
-						double xcompare = 0;
+						lineA.GetStartPoint(ref xA, ref yA);
 
-						lineA.GetStartPoint(ref x, ref xcompare);
+						double xB = 0;
+						double yB = 0;
 
-						double y = 0;
-						double ycompare = 0;
-
-						lineB.GetStartPoint(ref y, ref ycompare);
+						lineB.GetStartPoint(ref xB, ref yB);
 
 						// Vertical lines are ordered by start X.
-						compareOutput = x.CompareTo(y);
-
-						return compareOutput;
+						return xA.CompareTo(xB);
 				}
 		}
 }
