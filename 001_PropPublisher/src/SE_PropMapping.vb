@@ -43,7 +43,7 @@ Friend Module SE_PropMapping
                 ' existence test in Custom, and "Coll|Prop" is an existence test in Coll. A third
                 ' field makes it a constant compare. "{==}" as third field instead compares with
                 ' Custom|field4, or with field4|field5. A leading "!" negates.
-                v = .PropertyMappings(i).KeyProperty.Split(CChar("|"))
+                v = .PropertyMappings(i).KeyProperty.Split("|"c)
                 If v.Length <= 1 Then
                     If v(0) = "" Then
                         aMappings(i).KeyColl = ""
@@ -97,9 +97,9 @@ Friend Module SE_PropMapping
                         ' "Prop" in Custom. Only the text between the first and second ":" becomes
                         ' the template. Example: "Custom|Title:<Project> <Number>" builds Title
                         ' from two properties.
-                        v = GConfig.GlobalConfigExtended.PropertyMappings(i).Mapping.Split(CChar(":"))
+                        v = GConfig.GlobalConfigExtended.PropertyMappings(i).Mapping.Split(":"c)
                         If v.Length > 1 Then
-                            v2 = v(0).Split(CChar("|"))
+                            v2 = v(0).Split("|"c)
                             If v2.Length > 1 Then
                                 .DestColl = v2(0)
                                 .DestProp = v2(1)
@@ -224,7 +224,7 @@ Friend Module SE_PropMapping
     End Sub
 #End Region
 
-#Region "Calulate Mappings"
+#Region "Calculate Mappings"
     ''' <summary>
     ''' Test if a Key property given in any mapping does not lead to a dialog when it has a value or not.
     ''' </summary>
@@ -318,7 +318,7 @@ Friend Module SE_PropMapping
                     ' GetTargetProperty must run before SetPropertyValue. SetPropertyValue only
                     ' updates an entry that is already cached. This read adds the entry with its
                     ' file value as OldValue and flags it as a map target.
-                    sTargetString = PropertiesIntern.GetTargetProperty(document, mapping.DestColl, mapping.DestProp)
+                    PropertiesIntern.GetTargetProperty(document, mapping.DestColl, mapping.DestProp)
                     ret = sMappedString
                     PropertiesIntern.SetPropertyValue(mapping.DestColl, mapping.DestProp, sMappedString)
                 End If
@@ -357,9 +357,7 @@ ByRef hasCondition As Boolean, ByRef keyFound As Boolean) As Boolean
             hasCondition = True
             Dim CurrentValue As String = Nothing
             Dim compareValue As String = Nothing
-            Dim b1 As Boolean
-            Dim b2 As Boolean
-            CurrentValue = PropertiesIntern.GetProperty(document, mapping.KeyColl, mapping.KeyProp, b1, b2)
+            CurrentValue = PropertiesIntern.GetProperty(document, mapping.KeyColl, mapping.KeyProp)
             ' keyFound is passed ByRef from aMapKeyFound(mapIndex), so this also records the
             ' result for UserDialogWished. An empty value counts as found; only Nothing means
             ' missing.
@@ -425,63 +423,63 @@ ByRef hasCondition As Boolean, ByRef keyFound As Boolean) As Boolean
         Dim ret As String
         ' A placeholder takes at least two characters, so the template's length bounds their count.
         Dim sMapNames(Len(sMapping)), sMapColls(Len(sMapping)), sMapProps(Len(sMapping)) As String
-        Dim iDest(Len(sMapping)) As Integer
+        Dim iValuePart(Len(sMapping)) As Integer
         If sMapping <> "" Then
             Dim n As Integer
             Dim sMappedValue As String
             Dim iPos As Integer = 0
             Dim s As String
-            Dim nSMC As Integer = 0
+            Dim nPlaceholders As Integer = 0
             s = sGetNamedSubString(iPos, sMapping, "<", ">")
             While (iPos > 0)
-                sMapNames(nSMC) = s
+                sMapNames(nPlaceholders) = s
                 If s <> "" Then
                     Dim v() As String
-                    v = s.Split(CChar("|"))
-                    iDest(nSMC) = 0
+                    v = s.Split("|"c)
+                    iValuePart(nPlaceholders) = 0
                     If v.Length >= 2 Then
-                        sMapColls(nSMC) = v(0)
-                        sMapProps(nSMC) = v(1)
+                        sMapColls(nPlaceholders) = v(0)
+                        sMapProps(nPlaceholders) = v(1)
                         ' (STDP1) keeps the trimmed text before the first "-", and (STDP2) keeps
                         ' the trimmed text after it. Example: "M8 - Steel" gives "M8" and "Steel".
-                        If sMapColls(nSMC).StartsWith("(STDP1)") Then
-                            iDest(nSMC) = 1
-                            sMapColls(nSMC) = v(0).Substring("(STDP1)".Length)
-                        ElseIf sMapColls(nSMC).StartsWith("(STDP2)") Then
-                            iDest(nSMC) = 2
-                            sMapColls(nSMC) = v(0).Substring("(STDP2)".Length)
+                        If sMapColls(nPlaceholders).StartsWith("(STDP1)") Then
+                            iValuePart(nPlaceholders) = 1
+                            sMapColls(nPlaceholders) = v(0).Substring("(STDP1)".Length)
+                        ElseIf sMapColls(nPlaceholders).StartsWith("(STDP2)") Then
+                            iValuePart(nPlaceholders) = 2
+                            sMapColls(nPlaceholders) = v(0).Substring("(STDP2)".Length)
                         End If
-                        nSMC += 1
+                        nPlaceholders += 1
                     ElseIf v.Length >= 1 Then
-                        sMapColls(nSMC) = "Custom"
-                        sMapProps(nSMC) = v(0)
-                        nSMC += 1
+                        sMapColls(nPlaceholders) = "Custom"
+                        sMapProps(nPlaceholders) = v(0)
+                        nPlaceholders += 1
                     Else
-                        nSMC = 0
+                        nPlaceholders = 0
                         ret = "ERROR"
                         Exit While
                     End If
                 Else
                     ' An empty placeholder "<>" keeps a slot with no property, and that slot is
                     ' replaced by "".
-                    nSMC += 1
+                    nPlaceholders += 1
                 End If
                 s = sGetNamedSubString(iPos, sMapping, "<", ">")
             End While
             s = sMapping
-            For n = 0 To nSMC - 1
+            For n = 0 To nPlaceholders - 1
                 If sMapProps(n) Is Nothing Then
                     sMappedValue = ""
                 Else
                     sMappedValue = PropertiesIntern.GetProperty(oDocument, sMapColls(n), sMapProps(n))
                 End If
                 If sMappedValue IsNot Nothing Then
-                    If iDest(n) = 1 Then
+                    If iValuePart(n) = 1 Then
                         sMappedValue = sMappedValue.Split("-"c)(0).Trim()
                     End If
                     ' Without a "-", (STDP1) keeps the whole trimmed value, and so does (STDP2), as
                     ' IndexOf returns -1.
-                    If iDest(n) = 2 Then
+                    If iValuePart(n) = 2 Then
                         sMappedValue = sMappedValue.Substring(sMappedValue.IndexOf("-"c) + 1).Trim()
                     End If
                 End If
@@ -543,8 +541,7 @@ ByRef hasCondition As Boolean, ByRef keyFound As Boolean) As Boolean
         Public Function GetTargetProperty(ByVal oDocument As Object, _
 ByVal sCollection As String, ByVal sPropertyName As String) As String
             Dim sValue As String
-            Dim b As Boolean, b2 As Boolean
-            sValue = GetProperty(oDocument, sCollection, sPropertyName, b, b2)
+            sValue = GetProperty(oDocument, sCollection, sPropertyName)
             _PropertiesList.Item(CProperty.Key(sCollection, sPropertyName)).IsMapTarget = True
             Return sValue
         End Function
